@@ -22,6 +22,7 @@ Public Class clsNav
     Private Const VERSION_PATH As String = "http://www.vendor.example/check-for-tuentimonitor-updates.asp?u="
     Private Const CONFIG_FILE As String = "TM2_Config.xml"
     Private Const CURRENT_VERSION As Integer = 200
+    Friend Const REGISTRY_KEY As String = "SOFTWARE\\SELNOVIA Design\\Tuenti Monitor"
     Private IsNavigating As Boolean = False
     Private LastURL As String = String.Empty
     Private Email As String = String.Empty
@@ -142,11 +143,11 @@ Public Class clsNav
     Private Function GetUIDFromRegistry() As String
         Try
             Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
-            Dim RegistryKey As Microsoft.Win32.RegistryKey = key.OpenSubKey("SOFTWARE\\SELNOVIA Design\\Tuenti Monitor", True)
+            Dim RegistryKey As Microsoft.Win32.RegistryKey = key.OpenSubKey(REGISTRY_KEY, True)
 
             If RegistryKey Is Nothing Then
-                key.CreateSubKey("SOFTWARE\\SELNOVIA Design\\Tuenti Monitor")
-                RegistryKey = key.OpenSubKey("SOFTWARE\\SELNOVIA Design\\Tuenti Monitor", True)
+                key.CreateSubKey(REGISTRY_KEY)
+                RegistryKey = key.OpenSubKey(REGISTRY_KEY, True)
             End If
 
             key = Nothing
