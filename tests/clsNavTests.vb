@@ -54,7 +54,9 @@ Public Class clsNavTests
             Assert.Equal("1001", Registry.CurrentUser.OpenSubKey(clsNav.REGISTRY_KEY).GetValue("UData"))
             oForm.chkUpdateApp.Checked = True
             oForm.btnStart.PerformClick()
-            Assert.Equal("u=1001", oServer.StandardOutput.ReadLine())
+            Dim tLine = oServer.StandardOutput.ReadLineAsync
+            Assert.True(tLine.Wait(10000))
+            Assert.Equal("u=1001", tLine.Result)
         End Using
     End Sub
 
