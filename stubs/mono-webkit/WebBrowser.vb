@@ -155,11 +155,7 @@ Namespace Mono.WebKit
                 Return HtmlEntity.DeEntitize(oNode.InnerText)
             End Get
             Set(value As String)
-                If oNode.Name = "input" Then
-                    oNode.SetAttributeValue("value", value)
-                Else
-                    oNode.InnerHtml = HtmlDocument.HtmlEncode(value)
-                End If
+                If oNode.Name = "input" Then oNode.SetAttributeValue("value", value)
             End Set
         End Property
         Public Property InnerHTML As String Implements IElement.InnerHTML
@@ -167,7 +163,6 @@ Namespace Mono.WebKit
                 Return oNode.InnerHtml
             End Get
             Set(value As String)
-                oNode.InnerHtml = value
             End Set
         End Property
         Public Property OuterHTML As String Implements IElement.OuterHTML
@@ -186,10 +181,9 @@ Namespace Mono.WebKit
             Return HtmlEntity.DeEntitize(oNode.GetAttributeValue(name, ""))
         End Function
         Public Function HasAttribute(name As String) As Boolean Implements IElement.HasAttribute
-            Return oNode.Attributes.Contains(name)
+            Return False
         End Function
         Public Sub SetAttribute(name As String, value As String) Implements IElement.SetAttribute
-            oNode.SetAttributeValue(name, value)
         End Sub
         Public ReadOnly Property Url As String Implements IDocument.Url
             Get
@@ -226,7 +220,7 @@ Namespace Mono.WebKit
             Return oNode.GetHashCode
         End Function
         Public Overrides Function Equals(obj As Object) As Boolean Implements INode.Equals
-            Return TypeOf obj Is Nodo AndAlso CType(obj, Nodo).oNode Is oNode
+            Return MyBase.Equals(obj)
         End Function
         Public Event NodeEvent As NodeEventHandler Implements INode.Click, INode.DoubleClick, INode.KeyDown, INode.KeyPress, INode.KeyUp, INode.MouseDown, INode.MouseEnter, INode.MouseLeave, INode.MouseMove, INode.MouseOver, INode.MouseUp, INode.OnFocus, INode.OnBlur
         Public Event LoadStopped As EventHandler Implements IDocument.LoadStopped
