@@ -82,7 +82,7 @@ Module Server
         End If
 
         Dim bBody() As Byte = Encoding.UTF8.GetBytes(String.Format("<html><body>{0}</body></html>", sBody))
-        Dim bHead() As Byte = Encoding.ASCII.GetBytes(String.Format("HTTP/1.1 {0}{1}Content-Type: text/html; charset=utf-8{1}Content-Length: {2}{1}Connection: close{1}{3}{1}",
+        Dim bHead() As Byte = Encoding.ASCII.GetBytes(String.Format("HTTP/1.1 {0}{1}Content-Type: text/html; charset=utf-8{1}Content-Length: {2}{1}Connection: close{1}Proxy-Connection: close{1}{3}{1}",
                                                                    sStatus, vbCrLf, bBody.Length, sHeaders))
         oStream.Write(bHead, 0, bHead.Length)
         oStream.Write(bBody, 0, bBody.Length)
