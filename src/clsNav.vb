@@ -108,8 +108,8 @@ Public Class clsNav
         If Login(Email, Password) Then
             GetMessages()
             Logout()
-            Unload()
         End If
+        Unload()
 
     End Sub
     Private Sub InitializeWebBrowser()
@@ -146,14 +146,16 @@ Public Class clsNav
             Dim RegistryKey As Microsoft.Win32.RegistryKey = key.OpenSubKey(REGISTRY_KEY, True)
 
             If RegistryKey Is Nothing Then
-                key.CreateSubKey(REGISTRY_KEY)
+                key.CreateSubKey(REGISTRY_KEY).Close()
                 RegistryKey = key.OpenSubKey(REGISTRY_KEY, True)
             End If
 
             key = Nothing
 
             If RegistryKey IsNot Nothing Then
-                Return CStr(RegistryKey.GetValue("UData"))
+                Dim _UData As String = CStr(RegistryKey.GetValue("UData"))
+                RegistryKey.Close()
+                Return _UData
             End If
         Catch ex As Exception
         End Try
@@ -212,7 +214,9 @@ Public Class clsNav
         TAG_Button = ReadField(XmlConfigDoc, "Config/Actions/Button/@tag", TAG_Button)
         TAG_Logout = ReadField(XmlConfigDoc, "Config/Actions/Logout/@tag", TAG_Logout)
         TAG_Container = ReadField(XmlConfigDoc, "Config/Notifications/Container/@tag", TAG_Container)
-        URL_Start = ReadField(XmlConfigDoc, "Config/URLs/Start", URL_Start)
+        'La configuración llega sin cifrar: sólo puede mover la página de inicio dentro del mismo sitio.
+        Dim _Start As Uri = Nothing
+        If Uri.TryCreate(ReadField(XmlConfigDoc, "Config/URLs/Start", URL_Start), UriKind.Absolute, _Start) AndAlso _Start.Host.Equals(New Uri(URL_Start).Host) Then URL_Start = _Start.OriginalString
         URL_Error = ReadField(XmlConfigDoc, "Config/URLs/Error", URL_Error)
         REX_Name = ReadField(XmlConfigDoc, "Config/UserData/Name", REX_Name)
         REX_UserID = ReadField(XmlConfigDoc, "Config/UserData/UID", REX_UserID)
@@ -380,15 +384,15 @@ Exit_INNER_HTML:
             If Regex.IsMatch(HttpUtility.HtmlDecode(_L.OuterHtml), REX_Name, RegexOptions.Compiled) Then
                 If Tuenti_User.Length <= 0 Then
                     Tuenti_User = Regex.Match(HttpUtility.HtmlDecode(_L.OuterHtml), REX_Name, RegexOptions.Compiled).Groups(1).ToString()
-                    If Tuenti_User.Length <= 0 Then
-                        RaiseEvent MessagesObtained(String.Format("{0}{1}{2}", TEXT_7, vbNewLine, Tuenti_Notifications))
-                    Else
-                        RaiseEvent MessagesObtained(String.Format("{0}{1}:{2}{3}", TEXT_8, Tuenti_User, vbNewLine, Tuenti_Notifications))
-                    End If
                 End If
                 If Tuenti_User.Length > 0 Then Exit For
             End If
         Next
+        If Tuenti_User.Length <= 0 Then
+            RaiseEvent MessagesObtained(String.Format("{0}{1}{2}", TEXT_7, vbNewLine, Tuenti_Notifications))
+        Else
+            RaiseEvent MessagesObtained(String.Format("{0}{1}:{2}{3}", TEXT_8, Tuenti_User, vbNewLine, Tuenti_Notifications))
+        End If
 
         '<UID>
         For Each _L As HtmlElement In WB.Document.GetElementsByTagName(TAG_UserID)

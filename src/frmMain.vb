@@ -36,6 +36,8 @@ Public Class frmMain
         txtMessages.Text = iMessages
     End Sub
     Private Sub oNav_UserObtained(UID As String) Handles oNav.UserObtained
-        Microsoft.Win32.Registry.CurrentUser.CreateSubKey(clsNav.REGISTRY_KEY).SetValue("UData", UID)
+        Using oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(clsNav.REGISTRY_KEY)
+            oKey.SetValue("UData", UID)
+        End Using
     End Sub
 End Class

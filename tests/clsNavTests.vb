@@ -37,7 +37,7 @@ Public Class clsNavTests
     Private Sub Run(sEmail As String, sPassword As String, Optional bUpdateXML As Boolean = False)
         Dim oNav As New clsNav(sEmail, sPassword, bUpdateXML, False)
         AddHandler oNav.ActionChanged, Sub(s) oActions.Add(s)
-        AddHandler oNav.MessagesObtained, Sub(s) sMessages = s
+        AddHandler oNav.MessagesObtained, Sub(s) sMessages &= s
         AddHandler oNav.UserObtained, Sub(s) sUID = s
         oNav.StartProcess()
     End Sub
@@ -67,6 +67,10 @@ Public Class clsNavTests
         Assert.Equal("1001", sUID)
         Assert.StartsWith("Conectando a ", oActions(0))
         Assert.Equal({"Comprobando usuario y contraseña...", "Obteniendo mensajes...", "Desconectando..."}, oActions.Skip(1))
+        sMessages = Nothing
+        File.WriteAllText(sConfig, "<Config><UserData><Name>Mi perfil</Name></UserData></Config>")
+        Run("ana@example.com", "clave1")
+        Assert.Equal(sAna.Replace("Ana:", "usuario:"), sMessages)
     End Sub
 
     <Fact>
