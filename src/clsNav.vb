@@ -77,7 +77,7 @@ Public Class clsNav
     End Sub
     Private Sub WebBrowserEvent_ProgressChanged(ByVal iE As WebBrowserProgressChangedEventArgs)
         If iE.CurrentProgress > -1 And iE.CurrentProgress <= iE.MaximumProgress Then
-            RaiseEvent ProgressChanged(CLng(iE.CurrentProgress), iE.MaximumProgress)
+            RaiseEvent ProgressChanged(iE.CurrentProgress, iE.MaximumProgress)
         End If
 
     End Sub
@@ -400,7 +400,7 @@ Exit_INNER_HTML:
             If Regex.IsMatch(HttpUtility.HtmlDecode(_L.OuterHtml), REX_UserID, RegexOptions.Compiled) AndAlso Tuenti_UID.Length = 0 Then
                 Tuenti_UID = Regex.Match(HttpUtility.HtmlDecode(_L.OuterHtml), REX_UserID, RegexOptions.Compiled).Groups(1).ToString()
                 If Tuenti_UID.Length > 0 Then
-                    RaiseEvent UserObtained(Tuenti_UID.ToString)
+                    RaiseEvent UserObtained(Tuenti_UID)
                     Exit For
                 End If
             End If
