@@ -8,7 +8,7 @@ Public Class clsNav
     Public Event ProgressBarChanged(ByVal iStyle As Integer)
     Public Event ActionChanged(ByVal iAction As String)
     Public Event MessagesObtained(ByVal iMessages As String)
-    Public Event UserObtained(ByVal iMessages As String)
+    Public Event UserObtained(ByVal iUID As String)
     Private WithEvents WB As WebBrowser
 #Region " Variables "
     Private Const _ON As Boolean = True

@@ -35,9 +35,9 @@ Public Class frmMain
     Private Sub oNav_MessagesObtained(iMessages As String) Handles oNav.MessagesObtained
         txtMessages.Text = iMessages
     End Sub
-    Private Sub oNav_UserObtained(UID As String) Handles oNav.UserObtained
+    Private Sub oNav_UserObtained(iUID As String) Handles oNav.UserObtained
         Using oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(clsNav.REGISTRY_KEY)
-            oKey.SetValue("UData", UID)
+            oKey.SetValue("UData", iUID)
         End Using
     End Sub
 End Class
