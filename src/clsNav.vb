@@ -331,7 +331,7 @@ Public Class clsNav
 
         '<NOTIF!>
         RaiseEvent ActionChanged(TEXT_5)
-        RaiseEvent ProgressBarChanged(2)
+        RaiseEvent ProgressBarChanged(ProgressBarStyle.Marquee)
         If WB.Document.GetElementById(ID_Container) Is Nothing Then
             If WB.Document.GetElementsByTagName("html")(0).OuterHtml.ToLower.Contains(ID_Container) Then
                 While WB.Document.GetElementById(ID_Container) Is Nothing
@@ -405,7 +405,7 @@ Exit_INNER_HTML:
                 End If
             End If
         Next
-        RaiseEvent ProgressBarChanged(1)
+        RaiseEvent ProgressBarChanged(ProgressBarStyle.Continuous)
     End Sub
     Private Sub Wait()
         Dim _Start As Date = Date.Now
