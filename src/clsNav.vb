@@ -303,11 +303,11 @@ Public Class clsNav
         Return True
     End Function
     Private Function GetElementWithRegex(ByVal iRegex As String, ByVal iTag As String) As HtmlElement
-        Dim [oR] As New Regex(iRegex, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        Dim oRegex As New Regex(iRegex, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
         For Each _Element As HtmlElement In WB.Document.GetElementsByTagName(iTag)
             Application.DoEvents()
-            If [oR].Match(_Element.OuterHtml).Captures.Count > 0 AndAlso _
-            _Element.OuterHtml.Trim.StartsWith([oR].Match(_Element.OuterHtml).Captures(0).Value.Trim) Then
+            If oRegex.Match(_Element.OuterHtml).Captures.Count > 0 AndAlso _
+            _Element.OuterHtml.Trim.StartsWith(oRegex.Match(_Element.OuterHtml).Captures(0).Value.Trim) Then
                 Return _Element
             End If
         Next
